@@ -11,5 +11,9 @@ test: all
 stubs/%.so: $$(wildcard $$(@D)/*.c)
 	gcc -shared -fPIC -O2 -Wall -o $@ $^
 
+# make start: the server stand-in on 127.0.0.1:$(PORT), Renvidor's settings pointed at it, then Renvidor.
+PORT ?= 8080
 start: all
-	mono 001_Renvidor/src/bin/Debug/net48/Renvidor.exe
+	sed -i -E 's#<value>https?://[^/]+/#<value>http://127.0.0.1:$(PORT)/#' 001_Renvidor/src/bin/Debug/net48/Renvidor.exe.config
+	mono stubs/TripServer/bin/Debug/net48/TripServer.exe http://127.0.0.1:$(PORT)/ stubs/TripServer/accounts stubs/TripServer/uploads & \
+	PATH="$(CURDIR)/stubs/browser:$$PATH" mono 001_Renvidor/src/bin/Debug/net48/Renvidor.exe; kill $$!

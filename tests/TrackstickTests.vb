@@ -91,4 +91,22 @@ Public Class TrackstickTests
         Assert.Equal(track.GetRawData(), loaded.GetRawData())
     End Sub
 
+    <Fact>
+    Public Sub LicenceCallsComeBackRefused()
+        Window.Server()
+        Logger.Plug()
+        Dim track As New Trackstick
+        Dim number As Integer, message = "", stopDate = ""
+        Assert.False(track.IsLicenseOk(number, message))
+        Assert.Equal(403, number)
+        Assert.Equal("Licensen er afvist", message)
+        number = 0
+        Assert.True(track.GetLicenceStopDate(stopDate, number))
+        Assert.Equal(403, number)
+        Using boxes As New Boxes
+            Assert.False(track.GetNewKey("TS000001"))
+            Assert.Equal({"Licensen er afvist"}, boxes.Shown)
+        End Using
+    End Sub
+
 End Class

@@ -93,7 +93,7 @@ Public Class Main
         Try
             Dim boundary As String = "---------------------------41184676334"
 
-            Dim request As WebRequest = WebRequest.Create("https://mobi.tripservice.example/api/trackstick/uploaddata.php")
+            Dim request As WebRequest = WebRequest.Create(My.Settings.TrackstickApiUrl & "uploaddata.php")
             request.Method = "POST"
             request.ContentType = "multipart/form-data; boundary=" + boundary
 
@@ -159,7 +159,7 @@ Public Class Main
 
     Public Function uploadData(ByVal iUserId As Integer, ByVal data As Byte()) As Boolean
         Try
-            Dim request As WebRequest = WebRequest.Create("https://mobi.tripservice.example/api/trackstick/uploaddata.php")
+            Dim request As WebRequest = WebRequest.Create(My.Settings.TrackstickApiUrl & "uploaddata.php")
             ' Set the Method property of the request to POST.
             request.Method = "POST"
             ' Convert string to byte data. 
@@ -213,7 +213,7 @@ Public Class Main
     '--- Vi checker at brugernavn og password stemmer overens
     Public Function CheckAuth() As Integer
         Try
-            Dim request As WebRequest = WebRequest.Create("https://mobi.tripservice.example/api/trackstick/auth.php")
+            Dim request As WebRequest = WebRequest.Create(My.Settings.TrackstickApiUrl & "auth.php")
             ' Set the Method property of the request to POST.
             request.Method = "POST"
             ' Convert string to byte data.
@@ -261,7 +261,7 @@ Public Class Main
     Function IsConnectionAvailable() As [Boolean]
 
         ' Resolve the remote URL
-        Dim objUrl As New Uri("http://mobi.tripservice.example/")
+        Dim objUrl As New Uri(My.Settings.ConnectionCheckUrl)
 
         ' Create a new WebRequest object to the mentioned URL.
 

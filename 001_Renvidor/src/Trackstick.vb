@@ -417,7 +417,7 @@ Public Class Trackstick
         Dim Encoder As System.Text.Encoding
         Try
             'Create a new WebRequest object to the specified website
-            request = System.Net.WebRequest.Create("http://service.example/api/uploader/index.php")
+            request = System.Net.WebRequest.Create(My.Settings.LicenceApiUrl)
             request.ContentType = "application/x-www-form-urlencoded" 'Set the ContentType
             request.ContentLength = sRequest.Length 'Set the content Length
             request.Method = "POST" 'Set the request to POST 
