@@ -1,14 +1,16 @@
 # make: builds both programs and the stand-ins under stubs/.
 # make test: builds everything and runs all the tests (DISPLAY must name an X server, such as Xvfb).
-export LD_LIBRARY_PATH := $(CURDIR)/stubs/libtrackstick
+export LD_LIBRARY_PATH := $(CURDIR)/stubs/libtrackstick:$(CURDIR)/stubs/libsetupapi
 
-all: stubs/libtrackstick/libtrackstick.so
+all: stubs/libtrackstick/libtrackstick.so stubs/libsetupapi/libsetupapi.so
 	dotnet build tests/Tests.vbproj
 
 test: all
 	dotnet test --no-build tests/Tests.vbproj
 
-stubs/%.so: $$(wildcard $$(@D)/*.c)
+stubs/libtrackstick/libtrackstick.so: stubs/libtrackstick/trackstick.c
+stubs/libsetupapi/libsetupapi.so: stubs/libsetupapi/setupapi.c
+%.so:
 	gcc -shared -fPIC -O2 -Wall -o $@ $^
 
 # make start: the server stand-in on 127.0.0.1:$(PORT), Renvidor's settings pointed at it, then Renvidor.
