@@ -64,12 +64,15 @@ Class Boxes
 
     Private Sub Dismiss(state As Object)
         SyncLock Shown
-            For Each box In Application.OpenForms.Cast(Of Form).ToArray()
-                If box.GetType().Name = "MessageBoxForm" AndAlso dismissed.Add(box) Then
-                    Shown.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                    box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
-                End If
-            Next
+            Try
+                For Each box In Application.OpenForms.Cast(Of Form).ToArray()
+                    If box.GetType().Name = "MessageBoxForm" AndAlso dismissed.Add(box) Then
+                        Shown.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                        box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+                    End If
+                Next
+            Catch ex As InvalidOperationException ' the forms changed while read: the next tick reads them again
+            End Try
         End SyncLock
     End Sub
 
