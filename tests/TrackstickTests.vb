@@ -1,5 +1,3 @@
-Imports Renvidor
-
 Public Class TrackstickTests
     Implements IDisposable
 

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-
 ' Starts the server stand-in (stubs/TripServer) in this process, points Renvidor's settings at it,
 ' and drives the form Main as a user would. Account 1001 with password "hemmelig" is known to it.
 Module Window
@@ -60,7 +57,13 @@ Class Boxes
 
     Public ReadOnly Shown As New List(Of String)
     Private ReadOnly dismissed As New HashSet(Of Form)
-    Private ReadOnly timer As New Threading.Timer(AddressOf Dismiss, Nothing, 100, 100)
+    Private ReadOnly timer As Threading.Timer
+
+    Public Sub New()
+        ' Windows Forms sets itself up on this thread first: set up from two threads at once, it can fail.
+        Application.DoEvents()
+        timer = New Threading.Timer(AddressOf Dismiss, Nothing, 100, 100)
+    End Sub
 
     Private Sub Dismiss(state As Object)
         SyncLock Shown
