@@ -5,8 +5,12 @@ export LD_LIBRARY_PATH := $(CURDIR)/stubs/libtrackstick:$(CURDIR)/stubs/libsetup
 all: stubs/libtrackstick/libtrackstick.so stubs/libsetupapi/libsetupapi.so
 	dotnet build tests/Tests.vbproj
 
+# Mono's Windows Forms now and then fails to open the X display as a process starts (about one start in a
+# hundred, seen here, outside the tests too); a run that failed so is run once more.
 test: all
-	dotnet test --no-build tests/Tests.vbproj
+	dotnet test --no-build tests/Tests.vbproj > tests/bin/test.log 2>&1; status=$$?; cat tests/bin/test.log; \
+	if [ $$status -ne 0 ] && grep -q "Could not open display" tests/bin/test.log; then \
+		dotnet test --no-build tests/Tests.vbproj; else exit $$status; fi
 
 stubs/libtrackstick/libtrackstick.so: stubs/libtrackstick/trackstick.c
 stubs/libsetupapi/libsetupapi.so: stubs/libsetupapi/setupapi.c
