@@ -23,8 +23,11 @@ Public Class UploadTests
         Dim f = Window.Start()
         f.TbUsername.Text = "1001"
         f.TbPassword.Text = "hemmelig"
+        ' Enter pressed a second time while the logger is checked
+        Dim secondEnter = f.BeginInvoke(New MethodInvoker(Sub() Window.Raise(f.TbPassword, "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))))
         Window.Raise(f.TbPassword, "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))
         Window.WaitFor(Function() f.UploadBtn.Text = "Afslut")
+        f.EndInvoke(secondEnter)
         Assert.Equal("Overførslen er fuldført", f.TbStatus.Text)
         Assert.True(f.SeRuterLink.Visible)
         Assert.Equal(" 100%", f.labelBattaryLevel.Text)

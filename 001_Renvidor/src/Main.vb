@@ -29,6 +29,11 @@ Public Class Main
             Exit Sub
         End If
 
+        '--- Trackstick kontrolleres allerede
+        If CheckBatteryWorker.IsBusy Then
+            Exit Sub
+        End If
+
         '--- Start download
         bDownloadDataDone = False
 
