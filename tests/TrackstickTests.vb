@@ -84,6 +84,7 @@ Public Class TrackstickTests
         track.DownloadDataDebug(read)
         Dim file = IO.Path.GetTempFileName()
         Assert.True(track.SaveData(file))
+        Assert.Equal(3L * 33 + 4, New IO.FileInfo(file).Length)
         Dim loaded As New Trackstick
         Assert.True(loaded.LoadData(file))
         Assert.Equal(track.GetRawData(), loaded.GetRawData())

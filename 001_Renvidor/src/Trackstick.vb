@@ -61,7 +61,7 @@ Public Class Trackstick
 
     Public Function GetRawData() As Byte()
 
-        Dim m_ByteBuffer() As Byte = m_dataStream.GetBuffer                 'Save Recived Data Locally
+        Dim m_ByteBuffer() As Byte = m_dataStream.ToArray                   'Save Recived Data Locally
         Dim iFirstResult As Integer
         Dim iSecondResult As Integer
 
@@ -289,7 +289,7 @@ Public Class Trackstick
     Public Function GetName(ByRef sDeviceName As String) As Boolean
         init()
         Dim iResult As Integer
-        Dim sDeviceNameSB As New System.Text.StringBuilder(20)
+        Dim sDeviceNameSB As New System.Text.StringBuilder(254)
         iResult = TrackStick_GetName(sSerial, sDeviceNameSB, 254)
         If sDeviceNameSB.Length < 20 Then  ' 17 char TRACKER PRO #26 + 3 chacter security "x0x0x0x" (note 2 nd digit is always "0" at least for current device
             Return False
@@ -473,7 +473,7 @@ Public Class Trackstick
     Public Function SaveData(FileName As String) As Boolean
 
 
-        Dim m_ByteBuffer() As Byte = m_dataStream.GetBuffer                 'Save Recived Data Locally
+        Dim m_ByteBuffer() As Byte = m_dataStream.ToArray                   'Save Recived Data Locally
         Dim fl As New System.IO.FileStream(FileName, System.IO.FileMode.Create)
         fl.Write(m_ByteBuffer, 0, m_ByteBuffer.Length)
         fl.Close()
