@@ -123,7 +123,7 @@ Public Class Main
             Dim footerBuffer As Byte() = System.Text.Encoding.UTF8.GetBytes(tmpString)
 
             ' Create the total buffer
-            Dim buffer As Byte() = New Byte(headerBuffer.Length + footerBuffer.Length + data.Length) {}
+            Dim buffer As Byte() = New Byte(headerBuffer.Length + footerBuffer.Length + data.Length - 1) {}
             ' Copy header, file and footer to buffer
             headerBuffer.CopyTo(buffer, 0)
             data.CopyTo(buffer, headerBuffer.Length)
@@ -174,7 +174,7 @@ Public Class Main
 
 
           
-            Dim newData(0 To byteArrayDataSet.Length + data.Length) As Byte
+            Dim newData(0 To byteArrayDataSet.Length + data.Length - 1) As Byte
             byteArrayDataSet.CopyTo(newData, 0)
             data.CopyTo(newData, byteArrayDataSet.Length)
 

@@ -80,7 +80,7 @@ Public Class Trackstick
         m_PointsCount = dwCount
 
         iSecondResult = decodePoints(m_ByteBuffer(0), m_ByteBuffer.Length, m_PointsBuf, dwCount) 'Execute the secondary Function with real pointer and lenght
-        Dim m_PointsBuffer((dwBufSizeNeed + 1) - 1) As Byte
+        Dim m_PointsBuffer(dwBufSizeNeed - 1) As Byte
         Runtime.InteropServices.Marshal.Copy(m_PointsBuf, m_PointsBuffer, 0, dwBufSizeNeed)
         Return m_PointsBuffer
 
