@@ -402,13 +402,13 @@ Public Class Main
 
         '--- Først trackstick info
         Dim bRet As Boolean
-        Dim iTrackstickAnt As Integer
-        Dim iTrackstickNr As Integer
-        Dim iHwVer As Integer
-        Dim iSwVer As Integer
+        Dim iFirmMaj As Integer
+        Dim iFirmMin As Integer
+        Dim iPtsTotal As Integer
+        Dim iPtsUsed As Integer
         Dim iBattery As Integer
-        Dim iBatteryPercent As Integer
-        bRet = track.GetDevicesInfoEx(iTrackstickAnt, iTrackstickNr, iHwVer, iSwVer, iBattery, iBatteryPercent)
+        Dim iIsCharging As Integer
+        bRet = track.GetDevicesInfoEx(iFirmMaj, iFirmMin, iPtsTotal, iPtsUsed, iBattery, iIsCharging)
         If bRet Then
             e.Result = Str(iBattery)
         Else
@@ -443,7 +443,7 @@ Public Class Main
     End Sub
 
     '--- Hvis man klikker på link så åbner vi en browser
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles SeRuterLink.LinkClicked
+    Private Sub SeRuterLink_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles SeRuterLink.LinkClicked
         Dim url As String = "https://login.tripservice.example"
         System.Diagnostics.Process.Start(url)
     End Sub

@@ -278,8 +278,8 @@ Public Class Trackstick
 
     Public Function GetDevicesPtsUsed(ByRef dwPtsUsed As Integer) As Boolean
         init()
-        Dim dwBat1 As Integer, dwBat2 As Integer, dwBat3 As Integer, dwBat4 As Integer, dwBat5 As Integer
-        Return TrackStick_GetDevicesInfoEx(sSerial, dwBat1, dwBat2, dwBat5, dwPtsUsed, dwBat3, dwBat4)
+        Dim dwFirmMaj As Integer, dwFirmMin As Integer, dwBattaryLevel As Integer, dwIsCharging As Integer, dwPtsTotal As Integer
+        Return TrackStick_GetDevicesInfoEx(sSerial, dwFirmMaj, dwFirmMin, dwPtsTotal, dwPtsUsed, dwBattaryLevel, dwIsCharging)
     End Function
 
     Public Function Hello() As Boolean
