@@ -50,9 +50,6 @@ Public Class Main
 
         '--- Kontrollere Trackstick ---
         ProgressBar1.Value = 25
-        Dim track As Trackstick
-        track = New Trackstick
-
         TbStatus.Text = "Kontrollere Trackstick"
         CheckBatteryWorker.RunWorkerAsync()
         While (CheckBatteryWorker.IsBusy)
@@ -263,7 +260,7 @@ Public Class Main
     End Function
 
     '--- Tjekker om der er forbindelse til internettet
-    Function IsConnectionAvailable() As [Boolean]
+    Function IsConnectionAvailable() As Boolean
 
         ' Resolve the remote URL
         Dim objUrl As New Uri(My.Settings.ConnectionCheckUrl)
@@ -302,7 +299,7 @@ Public Class Main
         Dim bRet As Boolean = False
         Dim iCount As Integer = 0
         bRet = track.GetDevicesCount(iCount)
-        If -bRet = False Or iCount = 0 Then
+        If Not bRet Or iCount = 0 Then
             MsgBox("Indsæt Trackstick i computeren, eller fejl på enhed", MsgBoxStyle.Critical, "Brimelia")
             e.Result = "Error"
             Exit Sub
@@ -436,9 +433,9 @@ Public Class Main
         Label3.Visible = True
         Label4.Visible = True
         BatteriBar.Visible = True
-        labelBattaryLevel.Text = Str((CInt(Str(iBatteri)) + 1) * 10) & "%"
+        labelBattaryLevel.Text = Str((iBatteri + 1) * 10) & "%"
         BatteriBar.Maximum = 100
-        BatteriBar.Value = (CInt(Str(iBatteri)) + 1) * 10
+        BatteriBar.Value = (iBatteri + 1) * 10
         labelBattaryCharged.Text = "Ja"
     End Sub
 

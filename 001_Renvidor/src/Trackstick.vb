@@ -20,7 +20,7 @@ Public Class Trackstick
 
     Public Sub OnDataReceive(ByVal pData As IntPtr, ByVal dwCount As Integer, ByRef bWorkerCancled As Boolean)
 
-        Dim PartialData((dwCount + 1) - 1) As Byte
+        Dim PartialData(dwCount) As Byte
 
         If dwCount > 0 Then
             Runtime.InteropServices.Marshal.Copy(pData, PartialData, 0, dwCount)
@@ -43,7 +43,7 @@ Public Class Trackstick
 
     Public Sub OnDataReceiveDebug(ByVal pData As IntPtr, ByVal dwCount As Integer, ByRef bWorkerCancled As Boolean)
 
-        Dim PartialData((dwCount + 1) - 1) As Byte
+        Dim PartialData(dwCount) As Byte
 
         If dwCount > 0 Then
             Runtime.InteropServices.Marshal.Copy(pData, PartialData, 0, dwCount)
@@ -212,7 +212,6 @@ Public Class Trackstick
 
         Dim iResult As Integer
         Dim dwPtsTotal, dwFirmMin, dwFirmmaj, dwPtsUsed, dwDummy, dwDummy2 As Integer
-        Dim sSerialBuf As New System.Text.StringBuilder(255)
 
         GetDevicesInfoEx(dwFirmmaj, dwFirmMin, dwPtsTotal, dwPtsUsed, dwDummy, dwDummy2)
 
@@ -236,7 +235,6 @@ Public Class Trackstick
 
         Dim iResult As Integer
         Dim dwPtsTotal, dwFirmMin, dwFirmmaj, dwPtsUsed, dwDummy, dwDummy2 As Integer
-        Dim sSerialBuf As New System.Text.StringBuilder(255)
 
         GetDevicesInfoEx(dwFirmmaj, dwFirmMin, dwPtsTotal, dwPtsUsed, dwDummy, dwDummy2)
 
@@ -485,10 +483,9 @@ Public Class Trackstick
 
     Public Function LoadData(FileName As String) As Boolean
 
-        Dim FILE_NAME As String = FileName
         Dim filesize As Long
 
-        Dim TargetFile As New System.IO.FileInfo(FILE_NAME)
+        Dim TargetFile As New System.IO.FileInfo(FileName)
         Dim stream As System.IO.Stream = TargetFile.OpenRead()
         filesize = stream.Length
         If filesize > 0 Then
