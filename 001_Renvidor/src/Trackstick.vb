@@ -114,12 +114,7 @@ Public Class Trackstick
         Dim PositionData() As String
         Dim RouteData() As Object
 
-        Dim Interval As Double
         Dim TimeDiff As Double
-        Dim TotalDistance As Double
-
-        Dim TimeRouteStart As Date
-        Dim TimeRouteEnd As Date
 
         Dim minDistance As Integer = 100
 
@@ -133,11 +128,9 @@ Public Class Trackstick
         Dim TimeStart As Double
         Dim LatStart As Double
         Dim LonStart As Double
-        Dim AltStart As Double
         Dim TimeStop As Double
         Dim LatStop As Double
         Dim LonStop As Double
-        Dim AltStop As Double
         Dim DistanceLast As Double
         Dim TimeDifference As Double
 
